@@ -1,6 +1,5 @@
 Imports GTA
 Imports GTA.Native
-Imports System
 Imports System.Windows.Forms
 Imports System.Windows.Forms.Keys
 Imports Microsoft.VisualBasic
@@ -105,6 +104,158 @@ Public Partial Class DeathRace
     Private Shared bTriggerParachute As Boolean = False
     Private lastHeading As Double
 
+    ''' <summary>
+    ''' Reads the settings and car types, builds the menus, registers the handlers, loads the races and
+    ''' asks the mods menu for an entry. Settings missing from the file are written with their defaults.
+    ''' </summary>
+    Public Sub New()
+        TRandom = New Random
+        myNative = New SomeNativeCalls
+        OH = New ObjectsHandler
+        races = New List(Of TRace)
+        carTypes = New List(Of DR_Vehicle)
+        raceDrivers = New List(Of DR_Vehicle)
+        raceRank = New List(Of DR_Vehicle)
+
+        Dim settings As New SomeNativeCalls.customIniFile(".\scripts\Death Race files\settings.ini")
+        hkShowMenu = [Enum].Parse(GetType(Keys), settings.settingsGetString("showMenu", "hotkeys", "F9", True), True)
+        hkSwitchGunMode = [Enum].Parse(GetType(Keys), settings.settingsGetString("switchGunMode", "hotkeys", "Q", True), True)
+        hkCancelRace = [Enum].Parse(GetType(Keys), settings.settingsGetString("cancelRace", "hotkeys", "G", True), True)
+        hkResetCar = [Enum].Parse(GetType(Keys), settings.settingsGetString("resetCar", "hotkeys", "H", True), True)
+        hkReleaseBackPart = [Enum].Parse(GetType(Keys), settings.settingsGetString("releaseBackPart", "hotkeys", "B", True), True)
+        hkEjectSeatPassenger = [Enum].Parse(GetType(Keys), settings.settingsGetString("ejectSeatPassenger", "hotkeys", "N", True), True)
+        hkEjectSeatDriver = [Enum].Parse(GetType(Keys), settings.settingsGetString("ejectSeatDriver", "hotkeys", "M", True), True)
+        hkResetCarParts = [Enum].Parse(GetType(Keys), settings.settingsGetString("resetCarParts", "hotkeys", "J", True), True)
+
+        driverModel = New Model(settings.settingsGetString("driverModel", "general", "m_y_prison", True))
+        playerModel = Player.Model
+        animSetShoot = New AnimationSet(settings.settingsGetString("shootAnimSet", "general", "veh@drivebyds_pass", True))
+        sTxdCrosshair = settings.settingsGetString("crosshairTxd", "general", "dr_hud", True)
+        sTextureCrosshair = settings.settingsGetString("crosshairTexture", "general", "crosshair", True)
+        aimTexture = Native.Function.Call(Of Integer)("GET_TEXTURE", Native.Function.Call(Of Integer)("LOAD_TXD", sTxdCrosshair), sTextureCrosshair)
+        screenCoef = Game.Resolution.Width / Game.Resolution.Height
+
+        loadCarTypes(New SomeNativeCalls.customIniFile(".\scripts\Death Race files\cars.ini"))
+
+        mMenu = New Menuz("Death Race")
+        mMenu.addItem("car", "Death Race car", "Choose a car with guns and parts.")
+        mMenu.addItem("model", "Switch player model", "Switch between the driver model and your own.")
+        mMenu.addItem("enemy", "Create enemy", "A Death Race car that hunts you.")
+        mMenu.addItem("races", "Races", "Start, edit, remove or create races.")
+
+        mRaceOptions = New Menuz("Race")
+        mRaceOptions.addItem("start", "Start")
+        mRaceOptions.addItem("edit", "Edit")
+        mRaceOptions.addItem("remove", "Remove", "Press twice to remove the race.")
+        mRaceOptions.addItem("back", "Back")
+
+        mEditRace = New Menuz("Race editor")
+        mEditRace.addItem("name", "Name", "Type the race name.")
+        mEditRace.addItem("laps", "Laps", "Type the number of laps.")
+        mEditRace.addItem("drivers", "Drivers", "Type the number of drivers, you included.")
+        mEditRace.addItem("traffic", "Traffic", "Type the traffic density, 1 is normal.")
+        For Each sName As String In New String() {"name", "laps", "drivers", "traffic"}
+            mEditRace.findItem(sName).bTextImput = True
+        Next
+        mEditRace.addItem("cops", "Cops", "Enter turns the wanted level on or off.")
+        mEditRace.addItem("guns", "Guns", "Enter turns the computer drivers' guns on or off.")
+        mEditRace.addItem("directroute", "Direct route", "Enter turns straight driving to the checkpoints on or off.")
+        mEditRace.addItem("checkpoint", "Add checkpoint (C)", "Adds a checkpoint at the marker.", "Drag a checkpoint with the left button, X duplicates it.")
+        mEditRace.addItem("ramp", "Add ramp (R)", "Adds a ramp at the marker.", "Left/Right and Page Up/Down rotate the selected ramp.")
+        mEditRace.addItem("del", "Delete (Del)", "Deletes the selected checkpoint or ramp.")
+        mEditRace.addItem("test", "Test", "A computer driver drives the race with you as passenger.")
+        mEditRace.addItem("save", "Save (Ctrl+S)", "Saves the race.")
+        mEditRace.addItem("done", "Done", "Back to the race list.")
+
+        mCarsList = New Menuz("Cars")
+        For Each c As DR_Vehicle In carTypes
+            mCarsList.addItem("", c.Config.name, "", "", "", c)
+        Next
+
+        mRaces = New Menuz("Races")
+
+        Me.Interval = 10
+        AddHandler Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler ConsoleCommand, AddressOf console_CMD
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+        BindScriptCommand("added", AddressOf modMenuAdded)
+        BindScriptCommand("open", AddressOf mainMenuShow)
+        BindScriptCommand("close", AddressOf mainMenuClose)
+
+        loadRaces()
+        waitForModMenuResponse()
+        bModOK = True
+    End Sub
+
+    ''' <summary>
+    ''' Car types are the sections car_1, car_2 and so on up to the first one without a model; guns
+    ''' are minigun_1_..., rocket_1_... keys in the same way. Missing keys keep the class defaults.
+    ''' </summary>
+    Private Sub loadCarTypes(ByVal f As SomeNativeCalls.customIniFile)
+        Dim i As Integer = 1
+        While f.ReadINI("model", "car_" & i) <> ""
+            Dim s As String = "car_" & i
+            Dim c As New DR_Vehicle
+            c.moModel = New Model(f.ReadINI("model", s))
+            c.customConfig = Helper.StringToBoolean(f.ReadINI("customConfig", s), False)
+            c.Config = New DR_Vehicle.TCarConfig(f.ReadINI("name", s, s), f.ReadINI("model", s))
+            With c.Config
+                .bRemoveFromStreets = Helper.StringToBoolean(f.ReadINI("removeFromStreets", s), .bRemoveFromStreets)
+                .bUseSteeringHelpForAIDrivers = Helper.StringToBoolean(f.ReadINI("steeringHelp", s), .bUseSteeringHelpForAIDrivers)
+                .backPartModel = f.ReadINI("backPartModel", s)
+                .backPartVisibleWhenIdle = Helper.StringToBoolean(f.ReadINI("backPartVisibleWhenIdle", s), False)
+                .seatDriverModel = f.ReadINI("seatDriverModel", s)
+                .seatPassengerModel = f.ReadINI("seatPassengerModel", s)
+                .roofModel = f.ReadINI("roofModel", s)
+                .backPartOffset = SomeNativeCalls.StringToVector3(f.ReadINI("backPartOffset", s))
+                .backPartRotation = SomeNativeCalls.StringToVector3(f.ReadINI("backPartRotation", s))
+                .seatDriverOffset = SomeNativeCalls.StringToVector3(f.ReadINI("seatDriverOffset", s))
+                .seatDriverRotation = SomeNativeCalls.StringToVector3(f.ReadINI("seatDriverRotation", s))
+                .seatPassengerOffset = SomeNativeCalls.StringToVector3(f.ReadINI("seatPassengerOffset", s))
+                .seatPassengerRotation = SomeNativeCalls.StringToVector3(f.ReadINI("seatPassengerRotation", s))
+                .roofOffset = SomeNativeCalls.StringToVector3(f.ReadINI("roofOffset", s))
+                .roofRotation = SomeNativeCalls.StringToVector3(f.ReadINI("roofRotation", s))
+            End With
+            Dim j As Integer = 1
+            While f.ReadINI("minigun_" & j & "_offsetBase", s) <> ""
+                Dim k As String = "minigun_" & j & "_"
+                Dim mg As New DR_Vehicle.TCarConfig.TMinigunCFG
+                mg.offsetBase = SomeNativeCalls.StringToVector3(f.ReadINI(k & "offsetBase", s))
+                mg.offsetBarrel = SomeNativeCalls.StringToVector3(f.ReadINI(k & "offsetBarrel", s))
+                mg.sBaseModel = f.ReadINI(k & "baseModel", s, mg.sBaseModel)
+                mg.sBarrelModel = f.ReadINI(k & "barrelModel", s, mg.sBarrelModel)
+                mg.damage = SomeNativeCalls.stringToInt32(f.ReadINI(k & "damage", s), mg.damage)
+                mg.showBase = Helper.StringToBoolean(f.ReadINI(k & "showBase", s), mg.showBase)
+                mg.showBarrel = Helper.StringToBoolean(f.ReadINI(k & "showBarrel", s), mg.showBarrel)
+                mg.spinSound = f.ReadINI(k & "spinSound", s, mg.spinSound)
+                mg.shootSound = f.ReadINI(k & "shootSound", s, mg.shootSound)
+                mg.timeBetweenShoots = SomeNativeCalls.stringToInt32(f.ReadINI(k & "timeBetweenShoots", s), mg.timeBetweenShoots)
+                mg.angle_limit = SomeNativeCalls.stringToDouble(f.ReadINI(k & "angleLimit", s), mg.angle_limit)
+                c.Config.minigunsCfg.Add(mg)
+                j += 1
+            End While
+            j = 1
+            While f.ReadINI("rocket_" & j & "_offset", s) <> ""
+                Dim k As String = "rocket_" & j & "_"
+                Dim r As New DR_Vehicle.TCarConfig.TRocketsCfg
+                r.offset = SomeNativeCalls.StringToVector3(f.ReadINI(k & "offset", s))
+                r.sModel = f.ReadINI(k & "model", s, r.sModel)
+                r.control.PTFXExplosion = f.ReadINI(k & "explosionFX", s, r.control.PTFXExplosion)
+                r.control.soundExplosion = f.ReadINI(k & "explosionSound", s, r.control.soundExplosion)
+                r.control.explosionForce = SomeNativeCalls.stringToDouble(f.ReadINI(k & "explosionForce", s), r.control.explosionForce)
+                r.control.fakeExplosionRadius = SomeNativeCalls.stringToDouble(f.ReadINI(k & "explosionRadius", s), r.control.fakeExplosionRadius)
+                r.control.visibleWhenFlying = Helper.StringToBoolean(f.ReadINI(k & "visibleWhenFlying", s), r.control.visibleWhenFlying)
+                r.control.visibleWhenIdle = Helper.StringToBoolean(f.ReadINI(k & "visibleWhenIdle", s), r.control.visibleWhenIdle)
+                c.Config.rocketsCfg.Add(r)
+                j += 1
+            End While
+            carTypes.Add(c)
+            i += 1
+        End While
+    End Sub
+
     Private Sub waitForModMenuResponse()
 
 
@@ -162,7 +313,7 @@ Public Partial Class DeathRace
         races.Clear()
 
         If Not Directory.Exists(".\scripts\Death Race files") Then Directory.CreateDirectory(".\scripts\Death Race files")
-        Dim DR_files As New DirectoryInfo(".\Scripts\Death Race files\")
+        Dim DR_files As New DirectoryInfo(".\scripts\Death Race files\")
         For Each file In DR_files.GetFiles("race_*.ini")
             ' Keeps only files whose names start with "race_". The search pattern guarantees the
             ' name is long enough for Substring.

@@ -1,0 +1,5 @@
+''' <summary>
+''' Type of DeathRace.myControl, a field that nothing uses yet.
+''' </summary>
+Public Class XControls
+End Class
