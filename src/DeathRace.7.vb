@@ -413,7 +413,9 @@ Partial Public Class DeathRace
         ' skip entries.
         For x = DRCarsList.Count - 1 To 0 Step -1
             Try
-                If Not Exists(DRCarsList(x).driver) OrElse Not Exists(DRCarsList(x).Car) OrElse DRCarsList(x).driver.Health < 0 OrElse Native.Function.Call(Of Boolean)("is_veh_driveable", DRCarsList(x).Car) = False Then
+                ' A wrecked computer car still ticks: tick ejects its seat, hands it to TCarToExplode and
+                ' drops it from the list once the seat is out.
+                If Not Exists(DRCarsList(x).driver) OrElse Not Exists(DRCarsList(x).Car) OrElse (DRCarsList(x).bPlayerCar AndAlso (DRCarsList(x).driver.Health < 0 OrElse Native.Function.Call(Of Boolean)("is_veh_driveable", DRCarsList(x).Car) = False)) Then
                     Try
                         Dim dr_vehicle = DRCarsList(x)
                         dr_vehicle.stopMG()

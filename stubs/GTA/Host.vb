@@ -211,6 +211,23 @@ Namespace GTA
             Return If(DirectCast(p, Ped).Components.TryGetValue(key, v), v, def)
         End Function
 
+        Private Shared Function V(a As Object(), i As Integer) As Vector3
+            Return New Vector3(CSng(a(i)), CSng(a(i + 1)), CSng(a(i + 2)))
+        End Function
+
+        ''' <summary>
+        ''' Vehicles, and peds on foot, within reach of the line from start to target lose health;
+        ''' those right at the start (the shooter) are spared.
+        ''' </summary>
+        Private Shared Sub Hit(start As Vector3, target As Vector3, damage As Integer, Optional reach As Single = 2)
+            Dim d = target - start, l2 = d.X * d.X + d.Y * d.Y + d.Z * d.Z
+            For Each e In Entities.Where(Function(x) TypeOf x Is Vehicle OrElse (TypeOf x Is Ped AndAlso DirectCast(x, Ped).CurrentVehicle Is Nothing)).ToArray()
+                Dim p = e.Position - start
+                Dim t = If(l2 = 0, 0, Math.Max(0, Math.Min(1, (p.X * d.X + p.Y * d.Y + p.Z * d.Z) / l2)))
+                If (p - d * CSng(t)).Length() < reach AndAlso (l2 = 0 OrElse p.Length() > 3) Then e.Health -= If(TypeOf e Is Ped, damage \ 10, damage)
+            Next
+        End Sub
+
         Friend Shared Function Native(name As String, a As Object()) As Object
             Log(name & "(" & String.Join(", ", a.Select(Function(x) If(TypeOf x Is Entity, DirectCast(x, Entity).Model.Name, If(x, "null").ToString()))) & ")")
             Dim n = name.ToUpperInvariant()
@@ -222,24 +239,31 @@ Namespace GTA
                 Case "GET_SOUND_ID", "LOAD_TXD", "GET_TEXTURE"
                     lastId += 1 : Return lastId
                 Case "CAM_IS_SPHERE_VISIBLE"
-                    Return InView(New Vector3(CSng(a(1)), CSng(a(2)), CSng(a(3))), CSng(a(4)))
+                    Return InView(V(a, 1), CSng(a(4)))
                 Case "SET_CHAR_COLLISION", "SET_CAR_COLLISION"
                     DirectCast(a(0), Entity).Collision = CBool(a(1))
                 Case "GET_FOLLOW_VEHICLE_CAM_SUBMODE"
                     DirectCast(a(0), Pointer).SetValue(CamSubMode)
+                Case "FIRE_SINGLE_BULLET"
+                    Hit(V(a, 0), V(a, 3), CInt(a(6)))
+                Case "ADD_EXPLOSION"
+                    Hit(V(a, 0), V(a, 0), 5000, CSng(a(4)) * 3)
+                Case "WARP_CHAR_FROM_CAR_TO_COORD"
+                    DirectCast(a(0), Ped).LeaveVehicle()
+                    DirectCast(a(0), Ped).Position = V(a, 1)
                 Case "IS_VEHICLE_TOUCHING_OBJECT"
                     Return DirectCast(a(0), Entity).Position.DistanceTo(DirectCast(a(1), Entity).Position) < 3
                 Case "TASK_FLUSH_ROUTE"
                     route.Clear()
                 Case "TASK_EXTEND_ROUTE"
-                    route.Add(New Vector3(CSng(a(0)), CSng(a(1)), CSng(a(2))))
+                    route.Add(V(a, 0))
                 Case "TASK_DRIVE_POINT_ROUTE_ADVANCED", "TASK_CAR_MISSION_COORS_TARGET"
                     Dim p = DirectCast(a(0), Ped)
                     p.route.Clear() : p.cruising = False
                     If n = "TASK_DRIVE_POINT_ROUTE_ADVANCED" Then
                         p.route.AddRange(route) : p.driveSpeed = CSng(a(2))
                     Else
-                        p.route.Add(New Vector3(CSng(a(2)), CSng(a(3)), CSng(a(4)))) : p.driveSpeed = CSng(a(6))
+                        p.route.Add(V(a, 2)) : p.driveSpeed = CSng(a(6))
                     End If
                 Case "GET_CHAR_DRAWABLE_VARIATION"
                     Return Component(a(0), "d" & a(1).ToString(), 0)

@@ -32,6 +32,7 @@ Module Runner
             If line.Trim() = "quit" Then Exit Do
             Try
                 Execute(line.Trim())
+                Host.RunFrame()
             Catch ex As Exception
                 Console.WriteLine("? " & ex.Message)
             End Try
