@@ -67,7 +67,7 @@ Public Class ClothesBackup
         Native.Function.Call("SET_CHAR_COMPONENT_VARIATION", p, 9, pl_mvar9, pl_tvar9)
         Native.Function.Call("CLEAR_ALL_CHAR_PROPS", p)
         For i As Short = 0 To 8
-            Native.Function.Call("SET_CHAR_PROP_INDEX", p, i, prop(i).Value)
+            Native.Function.Call("SET_CHAR_PROP_INDEX", p, i, CInt(prop(i).Value))
         Next
     End Sub
 End Class

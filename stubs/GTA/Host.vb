@@ -145,7 +145,7 @@ Namespace GTA
             For Each k In keys.Reverse() : KeyEvent(k, False) : Next
         End Sub
 
-        ''' <summary>Holds a key or a game key while frames run for the given time.</summary>
+        ''' <summary>Holds a key or a game key while frames run for the given time, then lets go for a frame.</summary>
         Public Shared Sub Hold(name As String, ms As Integer)
             Dim gk As GameKey
             If [Enum].TryParse(name, True, gk) Then
@@ -154,6 +154,7 @@ Namespace GTA
                 Dim k = DirectCast([Enum].Parse(GetType(Keys), name, True), Keys)
                 KeyEvent(k, True) : RunFor(ms) : KeyEvent(k, False)
             End If
+            RunFrame()
         End Sub
 
         ''' <summary>Types letters (capitals with Shift), digits, spaces and points, a key each.</summary>
