@@ -47,17 +47,19 @@ Public Class SomeNativeCalls
         End Function
 
         ''' <summary>
-        ''' Index of the section's header line and of the key's line in it (-1 where missing).
+        ''' Index of the key's line in the section (-1 where missing) and of the section's last line
+        ''' (-1 where the section is missing).
         ''' </summary>
-        Private Sub find(ByVal lines As List(Of String), ByVal key As String, ByVal section As String, ByRef iSection As Integer, ByRef iKey As Integer)
-            iSection = -1 : iKey = -1
+        Private Sub find(ByVal lines As List(Of String), ByVal key As String, ByVal section As String, ByRef iSectionEnd As Integer, ByRef iKey As Integer)
+            iSectionEnd = -1 : iKey = -1
             For i As Integer = 0 To lines.Count - 1
                 Dim l As String = lines(i).Trim()
                 If l.StartsWith("[") AndAlso l.EndsWith("]") Then
-                    If iSection > -1 Then Exit Sub
-                    If String.Equals(l.Substring(1, l.Length - 2).Trim(), section, StringComparison.OrdinalIgnoreCase) Then iSection = i
-                ElseIf iSection > -1 AndAlso l.Contains("=") AndAlso String.Equals(l.Substring(0, l.IndexOf("=")).Trim(), key, StringComparison.OrdinalIgnoreCase) Then
-                    iKey = i : Exit Sub
+                    If iSectionEnd > -1 Then Exit Sub
+                    If String.Equals(l.Substring(1, l.Length - 2).Trim(), section, StringComparison.OrdinalIgnoreCase) Then iSectionEnd = i
+                ElseIf iSectionEnd > -1 Then
+                    If l <> "" Then iSectionEnd = i
+                    If l.Contains("=") AndAlso String.Equals(l.Substring(0, l.IndexOf("=")).Trim(), key, StringComparison.OrdinalIgnoreCase) Then iKey = i : Exit Sub
                 End If
             Next
         End Sub
@@ -82,12 +84,12 @@ Public Class SomeNativeCalls
         End Function
 
         Public Sub WriteINI(ByVal key As String, ByVal section As String, ByVal value As String)
-            Dim lines = readLines(), iSection, iKey As Integer
-            find(lines, key, section, iSection, iKey)
+            Dim lines = readLines(), iSectionEnd, iKey As Integer
+            find(lines, key, section, iSectionEnd, iKey)
             If iKey > -1 Then
                 lines(iKey) = key & "=" & value
-            ElseIf iSection > -1 Then
-                lines.Insert(iSection + 1, key & "=" & value)
+            ElseIf iSectionEnd > -1 Then
+                lines.Insert(iSectionEnd + 1, key & "=" & value)
             Else
                 lines.Add("[" & section & "]")
                 lines.Add(key & "=" & value)
