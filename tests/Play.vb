@@ -15,13 +15,14 @@ Public MustInherit Class Play
         If Not keepRaces Then
             For Each f In Directory.GetFiles(Folder, "race_*.ini") : File.Delete(f) : Next
         End If
-        ' The script keeps its race, car lists and timers in shared fields: a new game starts them anew.
+        ' The script keeps its race, car lists, timers and message in shared fields: a new game starts them anew.
         For Each f In GetType(DeathRace).GetFields(BindingFlags.Static Or BindingFlags.NonPublic)
             Dim v = f.GetValue(Nothing)
             If f.Name = "RE_editRace" Then f.SetValue(Nothing, Nothing)
             If TypeOf v Is IList Then DirectCast(v, IList).Clear()
             If TypeOf v Is Date Then f.SetValue(Nothing, Date.MinValue)
             If TypeOf v Is Boolean Then f.SetValue(Nothing, False)
+            If TypeOf v Is SomeNativeCalls.TDisplayMsg Then f.SetValue(Nothing, New SomeNativeCalls.TDisplayMsg())
         Next
         Host.Reset()
         If withModsMenu Then Host.Start(GetType(ModsMenu))

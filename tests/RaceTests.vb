@@ -184,6 +184,21 @@ Public Class RaceTests
     End Sub
 
     <Fact>
+    Public Sub CatchUpPutsAComputerDriverFarBehindOnItsNextCheckpoint()
+        WriteRace("race_1.ini", "Far", 1, 2, New Vector3(0, 0, 0), New Vector3(0, 300, 0), New Vector3(0, 600, 0), New Vector3(0, 900, 0))
+        StartGame(keepRaces:=True)
+        RaceOption("Far", "Start")
+        Keys("Enter")
+        Dim racer = Peds("m_y_prison").Single().CurrentVehicle
+        Host.MovePlayer(New Vector3(0, 300, 0))
+        Host.RunFrame()
+        Host.MovePlayer(New Vector3(0, 600, 0))
+        Host.RunFor(1500)
+        ' Driving alone it would be about 90 along by now.
+        Assert.True(racer.Position.Y > 290)
+    End Sub
+
+    <Fact>
     Public Sub RemoveAsksTwiceThenDeletesTheRaceFile()
         WriteRace("race_1.ini", "Old", 1, 2, Ring)
         WriteRace("race_2.ini", "Keep", 1, 2, Ring)

@@ -30,7 +30,8 @@ Namespace GTA
         Private Shared ReadOnly route As New List(Of Vector3)
         Private Shared lastId As Integer
         Private Shared lastFrame As Date
-        Private Const dt As Single = 1 / 60.0F
+        ''' <summary>Seconds since the last frame, at most 1/20.</summary>
+        Private Shared dt As Single
 
         ''' <summary>A new, empty world with the player standing at the origin.</summary>
         Public Shared Sub Reset()
@@ -65,10 +66,11 @@ Namespace GTA
             Next
         End Sub
 
-        ''' <summary>One frame, about 1/60 s after the last: drive, move, tick, draw.</summary>
+        ''' <summary>One frame, at least 1/60 s after the last: drive, move, tick, draw.</summary>
         Public Shared Sub RunFrame()
             Dim wait = lastFrame.AddMilliseconds(16) - Now
             If wait.TotalMilliseconds > 0 Then Threading.Thread.Sleep(wait)
+            dt = CSng(Math.Min(Now.Subtract(lastFrame).TotalSeconds, 0.05))
             lastFrame = Now
             Drive()
             Move()

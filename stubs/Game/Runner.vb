@@ -54,7 +54,10 @@ Module Runner
             Case "mouse" : Host.MoveMouse(CInt(w(1)), CInt(w(2)))
             Case "wait" : Host.RunFor(CInt(w(1)))
             Case "console" : Host.ConsoleCommand(rest)
-            Case "pos" : Host.MovePlayer(V(w))
+            Case "pos"
+                Host.MovePlayer(V(w))
+                If w.Length > 4 Then If(Host.Player.Character.CurrentVehicle, CType(Host.Player.Character, Entity)).Heading = CSng(Val(w(4)))
+            Case "cam" : Host.CamSubMode = CInt(w(1))
             Case "car" : Host.PutPlayerInNewCar(rest)
             Case "enter" : Host.EnterNearestCar()
             Case "waypoint" : Host.SetWaypoint(V(w))
@@ -65,7 +68,7 @@ Module Runner
                 Next
                 Host.Calls.Clear()
             Case "world" : PrintWorld()
-            Case Else : Console.WriteLine("? commands: key, type, hold, mouse, wait, console, pos, car, enter, waypoint, health, natives, world, quit")
+            Case Else : Console.WriteLine("? commands: key, type, hold, mouse, wait, console, pos, cam, car, enter, waypoint, health, natives, world, quit")
         End Select
     End Sub
 
