@@ -56,7 +56,8 @@ Module Runner
             Case "console" : Host.ConsoleCommand(rest)
             Case "pos"
                 Host.MovePlayer(V(w))
-                If w.Length > 4 Then If(Host.Player.Character.CurrentVehicle, CType(Host.Player.Character, Entity)).Heading = CSng(Val(w(4)))
+                Dim e As Entity = If(Host.Player.Character.CurrentVehicle, CType(Host.Player.Character, Entity))
+                If w.Length > 4 Then e.Heading = CSng(Val(w(4)))
             Case "cam" : Host.CamSubMode = CInt(w(1))
             Case "car" : Host.PutPlayerInNewCar(rest)
             Case "enter" : Host.EnterNearestCar()
