@@ -2,7 +2,6 @@
 ' blips, cameras, the player) keep what the script sets; the Host moves them each frame.
 Namespace GTA
     Public Enum VehicleSeat
-        None = -3
         Driver = -1
         RightFront = 0
     End Enum

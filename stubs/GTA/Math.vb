@@ -107,9 +107,6 @@ Namespace GTA
         Public Function GetDimensions() As Vector3
             Return If(isBike, New Vector3(0.8, 2.2, 1.2), New Vector3(2, 5, 1.5))
         End Function
-        Public Overrides Function ToString() As String
-            Return Name
-        End Function
     End Structure
 
     Public NotInheritable Class Helper
