@@ -107,7 +107,7 @@ Public Class CarTests
         Keys("B")
         Dim back = Objects("dr_backplate").Single()
         Assert.False(back.isAttachedSomewhere)
-        Host.RunFor(100)
+        Host.RunFrame()
         Assert.True(other.Position.Z > 0)
         Keys("J")
         Assert.Contains("You need to wait for more 15 second(s) to reset your car parts", Screen)

@@ -53,9 +53,9 @@ Public MustInherit Class Play
         Return Host.Entities.OfType(Of GTA.Object)().Where(Function(o) o.Model.Name = model).ToArray()
     End Function
 
-    ''' <summary>A race file as the editor writes it.</summary>
+    ''' <summary>A race file as the editor writes it; its racers don't shoot each other.</summary>
     Protected Shared Sub WriteRace(file As String, name As String, laps As Integer, drivers As Integer, ParamArray points As Vector3())
-        IO.File.WriteAllLines(Path.Combine(Folder, file), {"[general]", "name=" & name, "laps=" & laps, "num_players=" & drivers, "[race_points]"}.Concat(
+        IO.File.WriteAllLines(Path.Combine(Folder, file), {"[general]", "name=" & name, "laps=" & laps, "num_players=" & drivers, "gunsEnabled=0", "[race_points]"}.Concat(
             points.Select(Function(p, i) "point_" & (i + 1) & "=" & p.ToString())))
     End Sub
 
