@@ -168,6 +168,7 @@ Partial Public Class DeathRace
             DRCarsList.Clear()
             playerDRCar = Nothing
             RE_editRace = Nothing
+            mEditRace.Hide()
             raceDrivers.Clear()
             raceRank.Clear()
             Player.Character.Task.ClearAllImmediately()

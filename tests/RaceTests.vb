@@ -228,4 +228,21 @@ Public Class RaceTests
         Console("driv")
         Assert.StartsWith("Death Race", Screen)
     End Sub
+
+    <Fact>
+    Public Sub RespawnInTheEditorLeavesItForNormalPlay()
+        WriteRace("race_1.ini", "Long", 1, 2, LongWay)
+        StartGame(keepRaces:=True)
+        RaceOption("Long", "Edit")
+        Host.RunFor(100)
+        Host.Player.Character.Health = -1
+        Host.RunFor(100)
+        Host.Player.Character.Health = 100
+        Host.RunFor(200)
+        Assert.DoesNotContain(Host.ConsoleLines, Function(l) l.StartsWith("Error in"))
+        Assert.DoesNotContain("Race editor", Screen)
+        Assert.True(Host.Player.Character.Visible)
+        Console("driv")
+        Assert.StartsWith("Death Race", Screen)
+    End Sub
 End Class
