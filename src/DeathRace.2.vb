@@ -99,7 +99,7 @@ Partial Public Class DeathRace
                             Do While (Now.Subtract(t2).TotalMilliseconds < 2000 AndAlso Not ppp.driver.isSittingInVehicle AndAlso ppp.driver.Health > 0)
                                 Wait(10)
                             Loop
-                            If Now.Subtract(t2).TotalMilliseconds >= 2000 OrElse ppp.driver.Health < 0 Then
+                            If Now.Subtract(t2).TotalMilliseconds >= 2000 OrElse ppp.driver.Health <= 0 Then
                                 msg("Error creating driver.", 3000)
                                 Game.Console.Print("Error creating driver.")
                                 ppp.free()
@@ -156,8 +156,8 @@ Partial Public Class DeathRace
                     End If
                 Next
             Catch ex As Exception
-                ' This undoes the hide, freeze and no-collision setup and leaves before the car
-                ' list opens, but drivers already created stay in DRCarsList and raceDrivers.
+                ' This undoes the hide, freeze and no-collision setup, ends the race (traffic back,
+                ' drivers already created released) and leaves before the car list opens.
                 msg("Error (1) creating race :(", 3000)
                 Game.Console.Print("Error (1) creating race: " & ex.Message)
 
@@ -165,6 +165,7 @@ Partial Public Class DeathRace
                 myNative.setPedCollision(Player.Character, True)
                 Player.Character.Position = Player.Character.Position.ToGround + Vector3.WorldUp
                 Player.Character.FreezePosition = False
+                RE_FinishRace()
                 Exit Sub
             End Try
         Else

@@ -65,16 +65,18 @@ Partial Public Class DeathRace
                     While (Now.Subtract(timeBeforeCreation).TotalMilliseconds < 2000 AndAlso Not d.driver.isSittingInVehicle AndAlso d.driver.Health > 0)
                         Wait(10)
                     End While
-                    If (Now.Subtract(timeBeforeCreation).TotalMilliseconds >= 2000 OrElse d.driver.Health < 0) Then
-                        msg("Error creating driver.", 3000) : d.free() : Exit Sub
+                    If (Now.Subtract(timeBeforeCreation).TotalMilliseconds >= 2000 OrElse d.driver.Health <= 0) Then
+                        msg("Error creating driver.", 3000) : d.free() : RE_FinishTest() : Exit Sub
                     End If
                     d.Car.Position = World.GetNextPositionOnStreet(Player.Character.Position.Around(10))
                     DRCarsList.Add(d)
                     msg("Driver created.", 3000)
                 Else
                     'ops... error creating vehicle...
-                    msg("Error creating driver.", 3000) : d.free()
+                    msg("Error creating driver.", 3000) : d.free() : RE_FinishTest() : Exit Sub
                 End If
+            Else
+                msg("Error creating driver.", 3000) : RE_FinishTest() : Exit Sub
             End If
             raceDrivers.Add(d)
         End If
@@ -153,7 +155,7 @@ Partial Public Class DeathRace
         newRamp.pos = RE_IndicatorPos
         ' With a ramp selected, that ramp is placed again instead of a new one being created.
         If Exists(RE_currentRamp) AndAlso Exists(RE_currentRamp.ramp) Then
-            newRamp = RE_currentRamp
+            newRamp = RE_currentRamp : newRamp.pos = RE_IndicatorPos
         Else : createRamp(newRamp)
         End If
         SomeNativeCalls.playSoundFromPos("collisions_collisions_loud_click", RE_camEdit.Position, -1)
@@ -164,7 +166,7 @@ Partial Public Class DeathRace
             ' Frozen and without collision while editing; TestRace turns collision back on.
             newRamp.ramp.FreezePosition = True
             newRamp.ramp.Collision = False
-            RE_editRace.ramps.Add(newRamp)
+            If Not RE_editRace.ramps.Contains(newRamp) Then RE_editRace.ramps.Add(newRamp)
             msg("Ramp created.", 3000) : timeWaitShowEditMsg = Now
         Else : msg("Error creating ramp object.", 3000) : timeWaitShowEditMsg = Now
         End If

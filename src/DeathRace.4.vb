@@ -175,7 +175,7 @@ Partial Public Class DeathRace
                         End While
                         ' A timeout counts as a failure. The enemy is freed and the sub exits, so
                         ' the main menu stays open.
-                        If Now.Subtract(spawnTime).TotalMilliseconds >= 2000 OrElse myEnemy.driver.Health < 0 Then
+                        If Now.Subtract(spawnTime).TotalMilliseconds >= 2000 OrElse myEnemy.driver.Health <= 0 Then
                             msg("Error creating enemy.", 3000)
                             myEnemy.free()
                             Exit Sub

@@ -116,7 +116,7 @@ Partial Public Class DeathRace
 
                     'drag and drop selected check point
                     If bMouseClicked Then
-                        Dim currentPointIndex As Int16
+                        Dim currentPointIndex As Int16 = -1
 
                         ' Matches by exact position. While dragging, both the point and
                         ' RE_currentCheckpoint get the same indicator position each tick, so the

@@ -373,7 +373,7 @@ Partial Public Class DeathRace
                                             ' On activation the mouse aim is reseeded from the
                                             ' current camera so the view does not jump; the 20
                                             ' degrees tilts it downward.
-                                            aimingRot = actualCar.Rotation - Game.CurrentCamera.Rotation
+                                            aimingRot = Game.CurrentCamera.Rotation - actualCar.Rotation
                                             aimingRot.X -= 20
                                             camAux.Activate()
                                         End If
@@ -528,7 +528,7 @@ Partial Public Class DeathRace
                         e.Graphics.DrawText("Race results:", 10, ty)
                         ty = ty + 35
                         For Each dr_vehicle In raceRank
-                            e.Graphics.DrawText(raceRank.IndexOf(dr_vehicle) & " - " & dr_vehicle.raceRankName, 10, ty)
+                            e.Graphics.DrawText(raceRank.IndexOf(dr_vehicle) + 1 & " - " & dr_vehicle.raceRankName, 10, ty)
                             ty = ty + 25
                         Next
                     End If

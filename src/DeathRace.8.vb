@@ -129,7 +129,7 @@ Partial Public Class DeathRace
             If Me.routeTaskID = -1 Then
                 Dim a As New GTA.Native.Pointer(GetType(Integer))
                 GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", a)
-                Me.routeTaskID = 0
+                Me.routeTaskID = CInt(a.Value)
                 GTA.Native.Function.Call("TASK_FLUSH_ROUTE")
             End If
             GTA.Native.Function.Call("TASK_EXTEND_ROUTE", pos.X, pos.Y, pos.Z)
@@ -269,7 +269,7 @@ Partial Public Class DeathRace
                 ' A one-point route to where the ped is right now. It replaces any running route
                 ' and does not follow the ped as it moves.
                 GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", forceMoveBehind)
-                Me.routeTaskID = 0
+                Me.routeTaskID = CInt(forceMoveBehind.Value)
                 GTA.Native.Function.Call("TASK_FLUSH_ROUTE")
                 GTA.Native.Function.Call("TASK_EXTEND_ROUTE", p.Position.X, p.Position.Y, p.Position.Z)
                 GTA.Native.Function.Call("TASK_DRIVE_POINT_ROUTE_ADVANCED", Me.driver, Me.Car, speed, 0, Me.Car.Model.Hash, 2)

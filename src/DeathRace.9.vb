@@ -86,7 +86,7 @@ Partial Public Class DeathRace
                         Minigun.timeWaitShootAgain = Me.timeBetweenShoots
                         Minigun.muzSize = 0.3
                         Minigun.recoilAmount = 0.3
-                        Minigun.damage = 50
+                        Minigun.damage = Me.damage
                         Minigun.traceSize = 2
 
                         Barrel.Visible = Me.showBarrel
@@ -114,7 +114,7 @@ Partial Public Class DeathRace
                         control.attachOffset = Me.offset
                         control.attach()
                     End If
-                    createModels = False
+                    createModels = Not RocketObj Is Nothing
                 End Function
             End Class
 

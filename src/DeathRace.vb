@@ -427,8 +427,11 @@ Public Partial Class DeathRace
                     Exit Sub
                 End If
 
-                ' Default file for a new race. With 3 races loaded it is race_4.ini.
-                Dim sFileName As String = ".\scripts\Death Race files\" & "race_" & (races.Count + 1) & ".ini"
+                ' Default file for a new race: the first free number from the race count on. With 3
+                ' races loaded it is race_4.ini, or race_5.ini when race_4.ini is taken.
+                Dim fileNum As Integer = races.Count + 1
+                While File.Exists(".\scripts\Death Race files\" & "race_" & fileNum & ".ini") : fileNum += 1 : End While
+                Dim sFileName As String = ".\scripts\Death Race files\" & "race_" & fileNum & ".ini"
                 With RE_editRace
                     If .name = "" Then
                         If .bNewRace Then
@@ -465,11 +468,11 @@ Public Partial Class DeathRace
                         f.WriteINI("point_" & .ramps.IndexOf(r) + 1 & "_p", "ramp_points", r.rotation.X.ToString)
                     Next
 
-                    For Each r As Vector3 In .miniguns
-                        f.WriteINI("point_" & .miniguns.IndexOf(r) + 1, "mg_points", r.ToString)
+                    For pointIndex = 0 To .miniguns.Count - 1
+                        f.WriteINI("point_" & pointIndex + 1, "mg_points", .miniguns(pointIndex).ToString)
                     Next
-                    For Each r As Vector3 In .rockets
-                        f.WriteINI("point_" & .rockets.IndexOf(r) + 1, "rocket_points", r.ToString)
+                    For pointIndex = 0 To .rockets.Count - 1
+                        f.WriteINI("point_" & pointIndex + 1, "rocket_points", .rockets(pointIndex).ToString)
                     Next
 
                     f.WriteINI("num_players", "general", .num_players)
@@ -477,8 +480,9 @@ Public Partial Class DeathRace
                     ' Reloading rebuilds both the races list and the race menu from the files on
                     ' disk.
                     loadRaces()
-                    ' Later saves of this race skip the duplicate-name check.
+                    ' Later saves of this race skip the duplicate-name check and write the same file.
                     .bNewRace = False
+                    .fileName = sFileName
                     msg("Race saved!", 5000)
                     timeWaitShowEditMsg = Now
 

@@ -16,6 +16,8 @@ Public Class CarTests
         Assert.Equal(2, Host.Entities.OfType(Of Vehicle)().Count())
         Assert.Equal(15000, truck.Health)
         Assert.Contains(Objects("cj_rpg_rocket"), Function(o) o.isAttachedSomewhere AndAlso o.Position.DistanceTo(truck.Position) < 3)
+        Host.Hold("Attack", 100)
+        Assert.Contains(Host.Calls, Function(c) c.StartsWith("FIRE_SINGLE_BULLET(") AndAlso c.EndsWith(", 80)"))
     End Sub
 
     <Fact>
@@ -55,6 +57,9 @@ Public Class CarTests
         Host.RunFor(5500)
         Assert.InRange(enemy.Position.DistanceTo(mine.Position), 15, 100)
         Assert.True(Calls("FIRE_SINGLE_BULLET") > 0)
+        Dim performed = Host.Calls.Where(Function(c) c.StartsWith("TASK_PERFORM_SEQUENCE(")).ToArray()
+        Assert.NotEmpty(performed)
+        Assert.DoesNotContain(performed, Function(c) c.EndsWith(", 0)"))
         Assert.Contains(Host.Calls, Function(c) c.StartsWith("PLAY_SOUND_FROM_OBJECT") AndAlso c.Contains("rocket_flight_loop"))
     End Sub
 

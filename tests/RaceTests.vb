@@ -28,10 +28,15 @@ Public Class RaceTests
         AddTwoCheckpoints()
         Host.Hold("Forward", 500)
         Keys("R")
+        Dim placed = Objects("cj_boat_ramp").Single().Position
+        Host.Hold("Forward", 30)
+        Keys("R")
         Dim points = Host.Blips.Select(Function(b) b.Position).ToArray()
         Dim ramp = Objects("cj_boat_ramp").Single().Position
+        Assert.NotEqual(placed, ramp)
         Keys("ControlKey+S")
         Assert.Contains("Race saved!", Screen)
+        Keys("ControlKey+S")
         SelectItem("Done")
         Keys("Enter")
         SelectItem("Create Race")
@@ -50,6 +55,18 @@ Public Class RaceTests
         Assert.Equal(2, points.Length)
         Assert.All(points, Sub(p) Assert.Contains(Host.Blips, Function(b) Near(b.Position, p)))
         Assert.True(Near(ramp, Objects("cj_boat_ramp").Single().Position))
+    End Sub
+
+    <Fact>
+    Public Sub ANewRaceIsSavedUnderAFreeFileNumber()
+        WriteRace("race_2.ini", "Keep", 1, 2, Ring)
+        StartGame(keepRaces:=True)
+        NewRaceEditor()
+        Host.TypeText("Dune")
+        AddTwoCheckpoints()
+        Keys("ControlKey+S")
+        Assert.Contains("name=Keep", File.ReadAllLines(Path.Combine(Folder, "race_2.ini")))
+        Assert.Equal(2, Directory.GetFiles(Folder, "race_*.ini").Length)
     End Sub
 
     <Fact>
@@ -121,6 +138,9 @@ Public Class RaceTests
         Assert.Equal("m_y_prison", car.GetPedOnSeat(VehicleSeat.Driver).Model.Name)
         Host.RunFor(500)
         Assert.True(car.Position.Y > 10)
+        Dim performed = Host.Calls.Where(Function(c) c.StartsWith("TASK_PERFORM_SEQUENCE(")).ToArray()
+        Assert.NotEmpty(performed)
+        Assert.DoesNotContain(performed, Function(c) c.EndsWith(", 0)"))
         Host.Hold("G", 1000)
         Assert.Same(car, Host.Player.Character.CurrentVehicle)
         Host.Hold("G", 3300)
@@ -151,9 +171,9 @@ Public Class RaceTests
         Assert.DoesNotContain("Player", Screen)
         Host.MovePlayer(Ring(0))
         Host.RunFor(100)
-        Assert.Contains("0 - Player", Screen)
+        Assert.Contains("1 - Player", Screen)
         Host.RunFor(10000)
-        Assert.Contains("2 - Racer_", Screen)
+        Assert.Contains("3 - Racer_", Screen)
         Assert.Contains("Press Enter to close rank.", Screen)
         Keys("Enter")
         Assert.DoesNotContain("Race results:", Screen)

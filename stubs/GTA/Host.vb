@@ -245,6 +245,8 @@ Namespace GTA
                     Return InView(V(a, 1), CSng(a(4)))
                 Case "SET_CHAR_COLLISION", "SET_CAR_COLLISION"
                     DirectCast(a(0), Entity).Collision = CBool(a(1))
+                Case "OPEN_SEQUENCE_TASK"
+                    lastId += 1 : DirectCast(a(0), Pointer).SetValue(lastId)
                 Case "GET_FOLLOW_VEHICLE_CAM_SUBMODE"
                     DirectCast(a(0), Pointer).SetValue(CamSubMode)
                 Case "FIRE_SINGLE_BULLET"
