@@ -127,9 +127,9 @@ Partial Public Class DeathRace
             ' Only the first point opens a sequence and flushes the old route. Later points just
             ' extend it until startRoute closes the sequence.
             If Me.routeTaskID = -1 Then
-                Dim a As New GTA.Native.Pointer(GetType(Integer))
-                GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", a)
-                Me.routeTaskID = CInt(a.Value)
+                Dim sequenceID As New GTA.Native.Pointer(GetType(Integer))
+                GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", sequenceID)
+                Me.routeTaskID = CInt(sequenceID.Value)
                 GTA.Native.Function.Call("TASK_FLUSH_ROUTE")
             End If
             GTA.Native.Function.Call("TASK_EXTEND_ROUTE", pos.X, pos.Y, pos.Z)
@@ -265,11 +265,11 @@ Partial Public Class DeathRace
                     If s < 15 Then speed = 20
                 End If
                 GTA.Game.LoadAllPathNodes = True
-                Dim forceMoveBehind As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Integer))
+                Dim sequenceID As New GTA.Native.Pointer(GetType(Integer))
                 ' A one-point route to where the ped is right now. It replaces any running route
                 ' and does not follow the ped as it moves.
-                GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", forceMoveBehind)
-                Me.routeTaskID = CInt(forceMoveBehind.Value)
+                GTA.Native.Function.Call("OPEN_SEQUENCE_TASK", sequenceID)
+                Me.routeTaskID = CInt(sequenceID.Value)
                 GTA.Native.Function.Call("TASK_FLUSH_ROUTE")
                 GTA.Native.Function.Call("TASK_EXTEND_ROUTE", p.Position.X, p.Position.Y, p.Position.Z)
                 GTA.Native.Function.Call("TASK_DRIVE_POINT_ROUTE_ADVANCED", Me.driver, Me.Car, speed, 0, Me.Car.Model.Hash, 2)

@@ -216,8 +216,8 @@ Partial Public Class DeathRace
             ' Horizontal offset from the car heading is clamped to plus or minus the largest
             ' angle_limit among the miniguns. For example, with a 30 degree limit, a target 50
             ' degrees off yields 0.5236 rad.
-            Dim dist As Double = headingDiff(direc, heading)
-            Dim radValue As Double = Helper.DegreeToRadian(CSng(dist))
+            Dim headingOffset As Double = headingDiff(direc, heading)
+            Dim radValue As Double = Helper.DegreeToRadian(CSng(headingOffset))
             Dim angleLimit As Double = 0
             For Each mg In Config.minigunsCfg
                 If mg.angle_limit > angleLimit Then angleLimit = mg.angle_limit

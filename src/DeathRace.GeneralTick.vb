@@ -257,12 +257,12 @@ Partial Public Class DeathRace
                             ' eligible again for the rest of the loop.
                             If Now.Subtract(playerDRCar.timeSinceLastRocketLaunch).TotalMilliseconds > 500 Then
                                 For Each rocket In playerDRCar.Config.rocketsCfg
-                                    Dim rp As Vector3 = Game.CurrentCamera.Rotation
+                                    Dim rocketRot As Vector3 = Game.CurrentCamera.Rotation
                                     ' While VehicleFlyThrottleDown is held, rockets follow the
                                     ' car's rotation instead of the camera.
-                                    If bVDown Then rp = playerDRCar.Car.Rotation
-                                    rp.X += 5
-                                    If (playerDRCar.actualRocket <> playerDRCar.Config.rocketsCfg.IndexOf(rocket)) AndAlso rocket.control.shoot(Helper.RotationToDirection(rp)) Then
+                                    If bVDown Then rocketRot = playerDRCar.Car.Rotation
+                                    rocketRot.X += 5
+                                    If (playerDRCar.actualRocket <> playerDRCar.Config.rocketsCfg.IndexOf(rocket)) AndAlso rocket.control.shoot(Helper.RotationToDirection(rocketRot)) Then
                                         playerDRCar.timeSinceLastRocketLaunch = Now
                                         playerDRCar.actualRocket = playerDRCar.Config.rocketsCfg.IndexOf(rocket)
                                         myNative.scarePeds(playerDRCar.Car.Position, 50, 3)

@@ -18,13 +18,13 @@ Partial Public Class DeathRace
 
         ' RE_editRace needs at least two race points, because point 1 sets the heading everywhere
         ' below.
-        Dim ja As Vector3 = RE_editRace.LoadedRacePoints(0).pos
+        Dim startPoint As Vector3 = RE_editRace.LoadedRacePoints(0).pos
 
         Native.Function.Call("SET_CAR_DENSITY_MULTIPLIER", RE_editRace.trafficDensity)
         Native.Function.Call("SET_PARKED_CAR_DENSITY_MULTIPLIER", RE_editRace.trafficDensity)
         Native.Function.Call("SET_RANDOM_CAR_DENSITY_MULTIPLIER", RE_editRace.trafficDensity)
 
-        Native.Function.Call("CLEAR_AREA_OF_CARS", ja.X, ja.Y, ja.Z, 200.0)
+        Native.Function.Call("CLEAR_AREA_OF_CARS", startPoint.X, startPoint.Y, startPoint.Z, 200.0)
         ' The vehicle model budget is reduced only when traffic density is zero or below.
         Native.Function.Call("SET_REDUCE_VEHICLE_MODEL_BUDGET", RE_editRace.trafficDensity <= 0)
 
@@ -45,13 +45,13 @@ Partial Public Class DeathRace
 
                 msg("Loading environment, please wait...", 5000)
                 SomeNativeCalls.waitEx(100)
-                World.LoadEnvironmentNow(ja)
+                World.LoadEnvironmentNow(startPoint)
                 SomeNativeCalls.waitEx(1000)
 
                 msg("Creating ramps...", 3000)
-                For Each r2 In RE_editRace.ramps
-                    createRamp(r2)
-                    If Exists(r2.ramp) Then r2.ramp.Collision = True
+                For Each ramp In RE_editRace.ramps
+                    createRamp(ramp)
+                    If Exists(ramp.ramp) Then ramp.ramp.Collision = True
                 Next
                 msg("Clearing area...", 3000)
 
@@ -74,35 +74,35 @@ Partial Public Class DeathRace
                 ' and none when num_players is below 2.
                 For x As Short = 2 To RE_editRace.num_players
 
-                    Dim ppp As DR_Vehicle = Nothing
-                    ppp = New DR_Vehicle
+                    Dim racer As DR_Vehicle = Nothing
+                    racer = New DR_Vehicle
                     ' The name uses the count of drivers actually added, so a failed driver leaves
                     ' no gap in the numbering.
-                    ppp.raceRankName = "Racer_" & raceDrivers.Count + 1
+                    racer.raceRankName = "Racer_" & raceDrivers.Count + 1
 
-                    If ppp.createDriver Then
+                    If racer.createDriver Then
 
                         TRandom.Next()
                         TRandom.Next()
 
                         ' The upper bound of Next is exclusive. An empty carTypes list makes this
                         ' index throw, and the outer Catch then aborts the whole race.
-                        ppp.CopyCfg(carTypes(TRandom.Next(0, carTypes.Count)))
+                        racer.CopyCfg(carTypes(TRandom.Next(0, carTypes.Count)))
 
-                        If ppp.createItens Then
-                            ppp.driver.Task.ClearAllImmediately()
-                            ppp.driver.Task.WarpIntoVehicle(ppp.Car, VehicleSeat.Driver)
+                        If racer.createItens Then
+                            racer.driver.Task.ClearAllImmediately()
+                            racer.driver.Task.WarpIntoVehicle(racer.Car, VehicleSeat.Driver)
 
-                            Dim t2 As DateTime = Now
+                            Dim spawnTime As DateTime = Now
                             ' The driver gets up to 2 s to be seated; on timeout the driver and
                             ' car are freed and the race goes on without them.
-                            Do While (Now.Subtract(t2).TotalMilliseconds < 2000 AndAlso Not ppp.driver.isSittingInVehicle AndAlso ppp.driver.Health > 0)
+                            Do While (Now.Subtract(spawnTime).TotalMilliseconds < 2000 AndAlso Not racer.driver.isSittingInVehicle AndAlso racer.driver.Health > 0)
                                 Wait(10)
                             Loop
-                            If Now.Subtract(t2).TotalMilliseconds >= 2000 OrElse ppp.driver.Health <= 0 Then
+                            If Now.Subtract(spawnTime).TotalMilliseconds >= 2000 OrElse racer.driver.Health <= 0 Then
                                 msg("Error creating driver.", 3000)
                                 Game.Console.Print("Error creating driver.")
-                                ppp.free()
+                                racer.free()
                             Else
 
                                 ' raceStartPos is an offset from the player, so the player's
@@ -117,7 +117,7 @@ Partial Public Class DeathRace
                                     ' width only shifts the next car. With 2-unit-wide cars the
                                     ' slots go -3, 0 and 3, and the third push (left to 6) wraps
                                     ' to a new row.
-                                    raceStartPosLeft += ppp.Car.Model.GetDimensions.X + 1
+                                    raceStartPosLeft += racer.Car.Model.GetDimensions.X + 1
                                 Catch ex As Exception
                                     raceStartPosLeft += 3
                                 End Try
@@ -128,29 +128,29 @@ Partial Public Class DeathRace
                                         ' Each row is set back by the length of the car that
                                         ' closed the row plus 2, or by 4 when the model dimensions
                                         ' can't be read.
-                                        raceStartPosBack += ppp.Car.Model.GetDimensions.Y + 2
+                                        raceStartPosBack += racer.Car.Model.GetDimensions.Y + 2
                                     Catch ex As Exception
                                         raceStartPosBack += 4
                                     End Try
                                 End If
-                                ppp.Car.Position = raceStartPos
-                                ppp.Car.ApplyForce(Vector3.WorldUp)
-                                ppp.Car.Heading = Helper.DirectionToHeading(Vector3.Normalize(RE_editRace.LoadedRacePoints(1).pos - RE_editRace.LoadedRacePoints(0).pos))
+                                racer.Car.Position = raceStartPos
+                                racer.Car.ApplyForce(Vector3.WorldUp)
+                                racer.Car.Heading = Helper.DirectionToHeading(Vector3.Normalize(RE_editRace.LoadedRacePoints(1).pos - RE_editRace.LoadedRacePoints(0).pos))
 
 
-                                ppp.attachBackPart()
-                                ppp.attachRoof()
-                                ppp.attachSeatD()
-                                ppp.attachSeatP()
+                                racer.attachBackPart()
+                                racer.attachRoof()
+                                racer.attachSeatD()
+                                racer.attachSeatP()
 
-                                DRCarsList.Add(ppp)
-                                raceDrivers.Add(ppp)
+                                DRCarsList.Add(racer)
+                                raceDrivers.Add(racer)
 
                             End If
 
                         Else
                             msg("Error creating driver.", 3000)
-                            ppp.free()
+                            racer.free()
                         End If
 
                     End If
@@ -296,11 +296,11 @@ Partial Public Class DeathRace
                             If Exists(r.blipPos) Then r.blipPos.Delete()
                         Next
 
-                        For Each lr In RE_editRace.ramps
+                        For Each ramp In RE_editRace.ramps
                             Try
                                 ' Ramps are moved near the world origin before being released.
-                                lr.ramp.Position = Vector3.Zero.Around(50)
-                                myNative.NoLongerNeededSafely(lr.ramp)
+                                ramp.ramp.Position = Vector3.Zero.Around(50)
+                                myNative.NoLongerNeededSafely(ramp.ramp)
                             Catch
                             End Try
                         Next
@@ -446,10 +446,10 @@ Partial Public Class DeathRace
                 End Try
             Next
 
-            For Each lr In RE_editRace.ramps
+            For Each ramp In RE_editRace.ramps
                 Try
-                    lr.ramp.Position = Vector3.Zero.Around(50)
-                    myNative.NoLongerNeededSafely(lr.ramp)
+                    ramp.ramp.Position = Vector3.Zero.Around(50)
+                    myNative.NoLongerNeededSafely(ramp.ramp)
                 Catch
                 End Try
             Next

@@ -18,18 +18,18 @@ Partial Public Class DeathRace
 
         If xDif.TotalMilliseconds > 1000 Then
             timeClearStreets = Now
-            For Each DRCar As DR_Vehicle In carTypes
-                If DRCar.Config.bRemoveFromStreets Then
-                    For Each CarsList As Vehicle In World.GetAllVehicles(DRCar.Config.sModelName)
+            For Each carType As DR_Vehicle In carTypes
+                If carType.Config.bRemoveFromStreets Then
+                    For Each streetCar As Vehicle In World.GetAllVehicles(carType.Config.sModelName)
 
                         ' Per vehicle, so one failing vehicle does not stop the sweep.
                         Try
                             ' Skips the player's vehicle, race cars, protected cars and anything
                             ' within 10 units of the player; moves the rest to the origin before
                             ' releasing them.
-                            If Exists(CarsList) AndAlso CarsList <> Player.Character.CurrentVehicle AndAlso Not findDRCar(CarsList) AndAlso Not protectedCarsList.Contains(CarsList) AndAlso CarsList.Position.DistanceTo(Player.Character.Position) > 10 Then
-                                CarsList.Position = Vector3.Zero
-                                myNative.NoLongerNeededSafely(CarsList)
+                            If Exists(streetCar) AndAlso streetCar <> Player.Character.CurrentVehicle AndAlso Not findDRCar(streetCar) AndAlso Not protectedCarsList.Contains(streetCar) AndAlso streetCar.Position.DistanceTo(Player.Character.Position) > 10 Then
+                                streetCar.Position = Vector3.Zero
+                                myNative.NoLongerNeededSafely(streetCar)
                             End If
                         Catch : End Try
 
@@ -50,22 +50,22 @@ Partial Public Class DeathRace
         If key = Keys.X Then
             ' X inserts a new point within 5 units of the selected checkpoint, right after it in
             ' the list.
-            Dim racePointToDelete As TRace.TRacePoint : racePointToDelete = Nothing
+            Dim duplicatePoint As TRace.TRacePoint : duplicatePoint = Nothing
             For Each racePoint As TRace.TRacePoint In RE_editRace.LoadedRacePoints
                 If racePoint.pos = RE_currentCheckpoint Then
-                    racePointToDelete = racePoint
+                    duplicatePoint = racePoint
                     Exit For
                 End If
             Next
 
-            If Exists(racePointToDelete) Then
-                Dim coord As Vector3 : coord = racePointToDelete.pos.Around(5)
-                Dim index As Int16 : index = RE_editRace.LoadedRacePoints.IndexOf(racePointToDelete)
-                racePointToDelete = New TRace.TRacePoint()
-                racePointToDelete.pos = coord
-                racePointToDelete.blipPos = myNative.attachBlipToCoord(racePointToDelete.pos)
-                racePointToDelete.blipPos.Icon = 0
-                RE_editRace.LoadedRacePoints.Insert(index + 1, racePointToDelete)
+            If Exists(duplicatePoint) Then
+                Dim coord As Vector3 : coord = duplicatePoint.pos.Around(5)
+                Dim index As Int16 : index = RE_editRace.LoadedRacePoints.IndexOf(duplicatePoint)
+                duplicatePoint = New TRace.TRacePoint()
+                duplicatePoint.pos = coord
+                duplicatePoint.blipPos = myNative.attachBlipToCoord(duplicatePoint.pos)
+                duplicatePoint.blipPos.Icon = 0
+                RE_editRace.LoadedRacePoints.Insert(index + 1, duplicatePoint)
             End If
         End If
 
@@ -119,10 +119,10 @@ Partial Public Class DeathRace
                 Return soundID
             End If
         Next
-        Dim soundIDGamed As Integer = SomeNativeCalls.getSoundID()
-        If soundIDGamed > -1 Then
-            soundIDList.Add(soundIDGamed)
-            Return soundIDGamed
+        Dim newSoundID As Integer = SomeNativeCalls.getSoundID()
+        If newSoundID > -1 Then
+            soundIDList.Add(newSoundID)
+            Return newSoundID
         Else
             Return -1
         End If
@@ -376,8 +376,8 @@ Partial Public Class DeathRace
                             End If
                             ' With a direct route the driver aims 15 units ahead along the
                             ' straight line to the next point, not at the point itself.
-                            Dim happyPos As Vector3 : happyPos = raceDrivers(i).Car.Position + (normalDir * 15)
-                            Native.Function.Call("TASK_CAR_MISSION_COORS_TARGET", raceDrivers(i).driver, raceDrivers(i).Car, happyPos.X, happyPos.Y, happyPos.Z, 4, raceDrivers(i).DistToNextPoint, 2, 0, 9999999)
+                            Dim aimPos As Vector3 : aimPos = raceDrivers(i).Car.Position + (normalDir * 15)
+                            Native.Function.Call("TASK_CAR_MISSION_COORS_TARGET", raceDrivers(i).driver, raceDrivers(i).Car, aimPos.X, aimPos.Y, aimPos.Z, 4, raceDrivers(i).DistToNextPoint, 2, 0, 9999999)
                         End If
                     End If
 
