@@ -78,7 +78,7 @@ Partial Public Class DeathRace
                             startPos.Z = Helper.RotationToDirection(Car.Rotation).Z
                             targetMGPos += startPos * 100.0F
                             startMGDist = targetEnemy.Position.DistanceTo(minigunObj.Position)
-                            startPos = minigunObj.Position + startPos * CSng(targetDist)
+                            startPos = minigunObj.Position + startPos * targetDist
 
                             If startPos.DistanceTo(targetEnemy.Position) < 3.0F Then shootAt(targetMGPos)
                         End If
@@ -99,8 +99,7 @@ Partial Public Class DeathRace
                         ' Once per second, pushes non-race vehicles touching this car forward with
                         ' 0.25 times the car's speed. At speed 20 that is a force of 5, and the
                         ' car itself gets a push of 6.
-                        Dim vehsVic() As Vehicle = World.GetVehicles(Car.Position + Car.Direction * 3.0F, 20.0F)
-                        For Each veh In vehsVic
+                        For Each veh In World.GetVehicles(Car.Position + Car.Direction * 3.0F, 20.0F)
                             If veh IsNot Nothing AndAlso Not findDRCar(veh) AndAlso veh.isTouching(Car) Then
                                 veh.ApplyForce(Car.Direction * Car.Speed * 0.25F)
                                 Car.ApplyForce(Car.Direction * 6.0F)
@@ -114,7 +113,7 @@ Partial Public Class DeathRace
                             Dim directionCheck, estimatedEnemyPos As Vector3
                             directionCheck = Car.Direction
                             directionCheck.Z = Helper.RotationToDirection(Car.Rotation).Z
-                            estimatedEnemyPos = Car.Position + directionCheck * CSng(targetDist)
+                            estimatedEnemyPos = Car.Position + directionCheck * targetDist
                             timeAimingAtTarget = Now
                             bAimAtTarget = True
                             ' This is a loose 25-unit window that arms shooting for 1000 ms. The
@@ -137,7 +136,7 @@ Partial Public Class DeathRace
                                     ' call returns True wins, and the loop stops there.
                                     If actualRocket <> Config.rocketsCfg.IndexOf(r) AndAlso r.control.shoot(Vector3.Normalize(targetEnemy.Position.Around(5.0F) - Car.Position)) Then
                                         timeSinceLastRocketLaunch = Now
-                                        actualRocket = CShort(Config.rocketsCfg.IndexOf(r))
+                                        actualRocket = Config.rocketsCfg.IndexOf(r)
                                         myNative.scarePedsAux(Car.Position, 50.0, vehicleType.Car, driver)
                                         Exit For
                                     End If
@@ -179,13 +178,13 @@ Partial Public Class DeathRace
                             If targetCoord.DistanceTo2D(lastTargetCoord) > 2.0F Then
                                 lastTargetCoord = targetCoord
                                 Game.LoadAllPathNodes = True
-                                [Function].Call("TASK_CAR_MISSION_COORS_TARGET", New Parameter() {driver, Car, targetCoord.X, targetCoord.Y, targetCoord.Z, 4, 80.0, 3, 0, 9999999})
+                                [Function].Call("TASK_CAR_MISSION_COORS_TARGET", driver, Car, targetCoord.X, targetCoord.Y, targetCoord.Z, 4, 80.0, 3, 0, 9999999)
                             End If
                         Else
                             lastTargetCoord = Vector3.Zero
                             targetCoord = Vector3.Zero
                             driver.Task.ClearAll()
-                            [Function].Call("TASK_CAR_TEMP_ACTION", New Parameter() {driver, Car, 6, 5000})
+                            [Function].Call("TASK_CAR_TEMP_ACTION", driver, Car, 6, 5000)
                         End If
                     End If
                 End If
@@ -217,20 +216,20 @@ Partial Public Class DeathRace
             ' angle_limit among the miniguns. For example, with a 30 degree limit, a target 50
             ' degrees off yields 0.5236 rad.
             Dim headingOffset As Double = headingDiff(direc, heading)
-            Dim radValue As Double = Helper.DegreeToRadian(CSng(headingOffset))
+            Dim radValue As Double = Helper.DegreeToRadian(headingOffset)
             Dim angleLimit As Double = 0
             For Each mg In Config.minigunsCfg
                 If mg.angle_limit > angleLimit Then angleLimit = mg.angle_limit
             Next
 
-            angleLimit = Helper.DegreeToRadian(CSng(angleLimit))
+            angleLimit = Helper.DegreeToRadian(angleLimit)
             If radValue > angleLimit Then
                 radValue = angleLimit
             ElseIf radValue < angleLimit * -1 Then
                 radValue = angleLimit * -1
             End If
 
-            mgBarrelRotation.Z = CSng(radValue)
+            mgBarrelRotation.Z = radValue
             Dim radValuePitch As Double = Helper.DegreeToRadian(direction.X - Car.Rotation.X + 15.0F)
             If radValuePitch < -0.16 Then
                 radValuePitch = -0.16
@@ -324,7 +323,7 @@ Partial Public Class DeathRace
                 End If
 
                 driver.WillFlyThroughWindscreen = False
-                [Function].Call("SET_CHAR_SUFFERS_CRITICAL_HITS", New Parameter() {driver, False})
+                [Function].Call("SET_CHAR_SUFFERS_CRITICAL_HITS", driver, False)
 
                 ' Cars whose driver is in protectedPedsList are skipped by createItens, so one
                 ' race car cannot take another's vehicle.
@@ -341,7 +340,7 @@ Partial Public Class DeathRace
                         ' Reuses a driveable car of the model that is not already a race car.
                         ' Errors are swallowed per vehicle so one bad handle does not end the
                         ' search.
-                        If v IsNot Nothing AndAlso Not findDRCar(v) AndAlso [Function].Call(Of Boolean)("is_veh_driveable", New Parameter() {v}) Then
+                        If v IsNot Nothing AndAlso Not findDRCar(v) AndAlso [Function].Call(Of Boolean)("is_veh_driveable", v) Then
                             Dim d As Ped = v.GetPedOnSeat(VehicleSeat.Driver)
                             If d Is Nothing OrElse Not protectedPedsList.Contains(d) Then
                                 If d IsNot Nothing Then d.Task.ClearAllImmediately()
@@ -370,9 +369,9 @@ Partial Public Class DeathRace
 
                 Car.PlaceOnGroundProperly()
                 Car.CanTiresBurst = False
-                [Function].Call("SET_CAR_ONLY_DAMAGED_BY_RELATIONSHIP_GROUP", New Parameter() {Car, 0})
-                [Function].Call("SET_CAR_STRONG", New Parameter() {Car, 1})
-                [Function].Call("SET_VEH_HAS_STRONG_AXLES", New Parameter() {Car, 1})
+                [Function].Call("SET_CAR_ONLY_DAMAGED_BY_RELATIONSHIP_GROUP", Car, 0)
+                [Function].Call("SET_CAR_STRONG", Car, 1)
+                [Function].Call("SET_VEH_HAS_STRONG_AXLES", Car, 1)
                 Car.Health = Config.healthAmount
                 Car.PetrolTankHealth = Config.healthAmount
                 Car.EngineHealth = Config.healthAmount
@@ -457,7 +456,7 @@ Partial Public Class DeathRace
             ' When the driver is gone or the car is undriveable, the blip is removed and weapon
             ' sounds are stopped. An AI car ejects its driver seat once and is handed to
             ' TCarToExplode, and the per-tick steps below still run afterwards.
-            If driver Is Nothing OrElse driver.Health < 0 OrElse Car Is Nothing OrElse Not [Function].Call(Of Boolean)("is_veh_driveable", New Parameter() {Car}) Then
+            If driver Is Nothing OrElse driver.Health < 0 OrElse Car Is Nothing OrElse Not [Function].Call(Of Boolean)("is_veh_driveable", Car) Then
                 If driverBlip IsNot Nothing Then driverBlip.Delete()
 
                 Try
@@ -500,7 +499,7 @@ Partial Public Class DeathRace
 
                 For Each v In backPartAffectedVehicles
                     Try
-                        If v IsNot Nothing AndAlso Not backPartAlreadyAffectedVehicles.Contains(v) AndAlso v.Speed > 5.0F AndAlso [Function].Call(Of Boolean)("IS_VEHICLE_TOUCHING_OBJECT", New Parameter() {v, BackPart}) Then
+                        If v IsNot Nothing AndAlso Not backPartAlreadyAffectedVehicles.Contains(v) AndAlso v.Speed > 5.0F AndAlso [Function].Call(Of Boolean)("IS_VEHICLE_TOUCHING_OBJECT", v, BackPart) Then
                             ' Clamps the kick to speeds 5 to 35, so a car at 50 is knocked as if
                             ' it were doing 35.
                             Dim carSpeed As Double = v.Speed
@@ -510,7 +509,7 @@ Partial Public Class DeathRace
                                 carSpeed = 35
                             End If
 
-                            v.ApplyForce(Vector3.WorldUp, Vector3.WorldNorth * CSng(carSpeed) * -1.0F)
+                            v.ApplyForce(Vector3.WorldUp, Vector3.WorldNorth * carSpeed * -1.0F)
                             backPartAlreadyAffectedVehicles.Add(v)
                         End If
                     Catch

@@ -144,11 +144,9 @@ Partial Public Class DeathRace
                             RE_editRace.LoadedRacePoints(currentPointIndex).blipPos.Icon = BlipIcon.None
                         End If
                     Else
-                        Dim loadTime As DateTime = Now
-                        Dim spanTime As TimeSpan = loadTime.Subtract(timeWaitShowEditMsg)
                         ' The hint only shows when more than 2000 ms have passed since
                         ' timeWaitShowEditMsg.
-                        If spanTime.TotalMilliseconds > 2000 Then msg("Click and drag to move checkpoint, press X to duplicate this checkpoint...", 100)
+                        If Now.Subtract(timeWaitShowEditMsg).TotalMilliseconds > 2000 Then msg("Click and drag to move checkpoint, press X to duplicate this checkpoint...", 100)
                     End If
                 End If
 
@@ -220,9 +218,7 @@ Partial Public Class DeathRace
                         RE_currentRamp.ramp.Collision = False
                     End If
 
-                    Dim loadTime As DateTime = Now
-                    Dim spanTime As TimeSpan = loadTime.Subtract(timeWaitShowEditMsg)
-                    If spanTime.TotalMilliseconds > 2000 Then msg("Click and drag to move ramp, press Left/Right/Pg Up/Pg Down to rotate...", 100)
+                    If Now.Subtract(timeWaitShowEditMsg).TotalMilliseconds > 2000 Then msg("Click and drag to move ramp, press Left/Right/Pg Up/Pg Down to rotate...", 100)
                 End If
 
                 'Edit

@@ -73,8 +73,8 @@ Partial Public Class DeathRace
                 RE_editRace.bNewRace = False
                 'load race cfgs on menuz'
                 mEditRace.findItem("name").descriptionAdd = RE_editRace.name
-                mEditRace.findItem("laps").descriptionAdd = CInt(RE_editRace.laps)
-                mEditRace.findItem("drivers").descriptionAdd = CInt(RE_editRace.num_players)
+                mEditRace.findItem("laps").descriptionAdd = RE_editRace.laps
+                mEditRace.findItem("drivers").descriptionAdd = RE_editRace.num_players
                 mEditRace.findItem("traffic").descriptionAdd = RE_editRace.trafficDensity
                 mEditRace.findItem("cops").descriptionAdd = RE_editRace.wantedLevel
                 mEditRace.findItem("guns").descriptionAdd = RE_editRace.gunsEnabled
@@ -130,8 +130,8 @@ Partial Public Class DeathRace
                 'new race'
                 RE_editRace = New TRace()
                 mEditRace.findItem("name").descriptionAdd = ""
-                mEditRace.findItem("laps").descriptionAdd = CInt(RE_editRace.laps)
-                mEditRace.findItem("drivers").descriptionAdd = CInt(RE_editRace.num_players)
+                mEditRace.findItem("laps").descriptionAdd = RE_editRace.laps
+                mEditRace.findItem("drivers").descriptionAdd = RE_editRace.num_players
                 mEditRace.findItem("traffic").descriptionAdd = RE_editRace.trafficDensity
                 mEditRace.findItem("cops").descriptionAdd = RE_editRace.wantedLevel
                 mEditRace.findItem("guns").descriptionAdd = RE_editRace.gunsEnabled
@@ -188,7 +188,7 @@ Partial Public Class DeathRace
                             myEnemy.attachRoof()
                             myEnemy.attachSeatD()
                             myEnemy.attachSeatP()
-                            Me.DRCarsList.Add(myEnemy)
+                            DRCarsList.Add(myEnemy)
                             msg("Enemy created.", 3000)
                         End If
                     Else
@@ -225,7 +225,7 @@ Partial Public Class DeathRace
                         ' Grid slot for this car: raceStartPosLeft units to the right and
                         ' raceStartPosBack units behind the player's position after the heading is
                         ' set. The counters then move on for the next car.
-                        Me.raceStartPos = Player.Character.GetOffsetPosition(Vector3.RelativeRight * CSng(Me.raceStartPosLeft) + Vector3.RelativeBack * CSng(Me.raceStartPosBack))
+                        Me.raceStartPos = Player.Character.GetOffsetPosition(Vector3.RelativeRight * Me.raceStartPosLeft + Vector3.RelativeBack * Me.raceStartPosBack)
                         ' The grid slot takes the height of race point 0 rather than the player's
                         ' height. PlaceOnGroundProperly then settles the car onto the surface.
                         raceStartPos.Z = RE_editRace.LoadedRacePoints(0).pos.Z
@@ -263,8 +263,8 @@ Partial Public Class DeathRace
                             End Try
                         Next
                         'add the player car to the race'
-                        If Not Me.DRCarsList.Contains(playerDRCar) Then
-                            Me.DRCarsList.Add(playerDRCar)
+                        If Not DRCarsList.Contains(playerDRCar) Then
+                            DRCarsList.Add(playerDRCar)
                         End If
                         If Not Me.raceDrivers.Contains(playerDRCar) Then
                             Me.raceDrivers.Add(playerDRCar)
@@ -472,13 +472,13 @@ Partial Public Class DeathRace
         If extraID <= 0 Then
             Exit Sub
         End If
-        Dim x As Double = v.Health
-        Dim e As Double = v.EngineHealth
-        Dim p As Double = v.PetrolTankHealth
+        Dim health As Integer = v.Health
+        Dim engineHealth As Single = v.EngineHealth
+        Dim petrolTankHealth As Single = v.PetrolTankHealth
         Native.Function.Call("TURN_OFF_VEHICLE_EXTRA", v, CInt(extraID), bOFF)
-        v.Health = CInt(x)
-        v.EngineHealth = CSng(e)
-        v.PetrolTankHealth = CSng(p)
+        v.Health = health
+        v.EngineHealth = engineHealth
+        v.PetrolTankHealth = petrolTankHealth
     End Sub
 
     Public Shared Function findObject(ByVal o As GTA.Object) As Boolean

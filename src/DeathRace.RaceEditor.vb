@@ -53,8 +53,7 @@ Partial Public Class DeathRace
 
         'creat new driver for test
         If raceDrivers.Count = 0 Then
-            Dim d As DR_Vehicle = Nothing
-            d = New DR_Vehicle()
+            Dim d As New DR_Vehicle()
             If d.createDriver Then
                 d.CopyCfg(carTypes(TRandom.Next(0, carTypes.Count)))
                 If d.createItens Then

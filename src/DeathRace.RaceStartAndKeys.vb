@@ -74,8 +74,7 @@ Partial Public Class DeathRace
                 ' and none when num_players is below 2.
                 For x As Short = 2 To RE_editRace.num_players
 
-                    Dim racer As DR_Vehicle = Nothing
-                    racer = New DR_Vehicle
+                    Dim racer As New DR_Vehicle
                     ' The name uses the count of drivers actually added, so a failed driver leaves
                     ' no gap in the numbering.
                     racer.raceRankName = "Racer_" & raceDrivers.Count + 1

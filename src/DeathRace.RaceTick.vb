@@ -13,10 +13,7 @@ Partial Public Class DeathRace
     Private Sub clearStreetsTick()
 
         ' Runs at most once per second.
-        Dim xNow As Date : xNow = Now
-        Dim xDif As TimeSpan : xDif = xNow.Subtract(timeClearStreets)
-
-        If xDif.TotalMilliseconds > 1000 Then
+        If Now.Subtract(timeClearStreets).TotalMilliseconds > 1000 Then
             timeClearStreets = Now
             For Each carType As DR_Vehicle In carTypes
                 If carType.Config.bRemoveFromStreets Then
@@ -50,7 +47,7 @@ Partial Public Class DeathRace
         If key = Keys.X Then
             ' X inserts a new point within 5 units of the selected checkpoint, right after it in
             ' the list.
-            Dim duplicatePoint As TRace.TRacePoint : duplicatePoint = Nothing
+            Dim duplicatePoint As TRace.TRacePoint = Nothing
             For Each racePoint As TRace.TRacePoint In RE_editRace.LoadedRacePoints
                 If racePoint.pos = RE_currentCheckpoint Then
                     duplicatePoint = racePoint
@@ -59,12 +56,12 @@ Partial Public Class DeathRace
             Next
 
             If Exists(duplicatePoint) Then
-                Dim coord As Vector3 : coord = duplicatePoint.pos.Around(5)
-                Dim index As Int16 : index = RE_editRace.LoadedRacePoints.IndexOf(duplicatePoint)
+                Dim coord As Vector3 = duplicatePoint.pos.Around(5)
+                Dim index As Int16 = RE_editRace.LoadedRacePoints.IndexOf(duplicatePoint)
                 duplicatePoint = New TRace.TRacePoint()
                 duplicatePoint.pos = coord
                 duplicatePoint.blipPos = myNative.attachBlipToCoord(duplicatePoint.pos)
-                duplicatePoint.blipPos.Icon = 0
+                duplicatePoint.blipPos.Icon = BlipIcon.None
                 RE_editRace.LoadedRacePoints.Insert(index + 1, duplicatePoint)
             End If
         End If
@@ -106,7 +103,7 @@ Partial Public Class DeathRace
     ''' </summary>
     Public Shared Function getSoundID() As Integer
         For Each soundID As Integer In soundIDList
-            Dim free As Boolean : free = True
+            Dim free As Boolean = True
             For Each DRCar As DR_Vehicle In DRCarsList
                 ' This Exit For ends only the rocket scan; free stays False, so the ID is still
                 ' skipped.
@@ -141,11 +138,10 @@ Partial Public Class DeathRace
             End If
 
             If Game.isKeyPressed(hkCancelRace) Then
-                Dim xDif As TimeSpan : xDif = Now.Subtract(timeCancelDown)
                 ' Cancelling needs the key held over 3000 ms, since timeCancelDown is reset on
                 ' every tick the key is up; after 1200 ms held the message shows Round(3 - 1.2) =
                 ' 2.
-                If xDif.TotalMilliseconds > 3000 Then
+                If Now.Subtract(timeCancelDown).TotalMilliseconds > 3000 Then
                     RE_FinishRace()
                     msg("Race canceled.", 3000)
                     Exit Sub
@@ -195,9 +191,8 @@ Partial Public Class DeathRace
                 Catch : End Try
             Next
 
-            Dim xDifScare As TimeSpan : xDifScare = Now.Subtract(timeScarePeds)
             ' Wanted level, ped scaring, pushing and gun targeting run at most once per second.
-            If xDifScare.TotalMilliseconds > 1000 Then
+            If Now.Subtract(timeScarePeds).TotalMilliseconds > 1000 Then
                 timeScarePeds = Now
                 If Not RE_editRace.wantedLevel Then
                     If myNative.getWantedLevel() > 0 Then
@@ -224,7 +219,7 @@ Partial Public Class DeathRace
                             ' point is over 100 units from the player is moved onto that point, 1
                             ' to 4 units up, keeping at least speed 20.
                             If d.actualRacePoints.Count > playerDRCar.actualRacePoints.Count AndAlso Not d.Car.isOnScreen AndAlso d.Car.Position.DistanceTo2D(Game.LocalPlayer.Character.Position) > 200 AndAlso d.actualRacePoints(0).pos.DistanceTo2D(Game.LocalPlayer.Character.Position) > 100 Then
-                                Dim speed As Double : speed = d.Car.Speed
+                                Dim speed As Double = d.Car.Speed
                                 If speed < 20 Then speed = 20
                                 d.Car.Position = d.actualRacePoints(0).pos + (Vector3.WorldUp * TRandom.Next(1, 5))
                                 d.Car.Speed = speed
@@ -237,7 +232,7 @@ Partial Public Class DeathRace
 
                     If Not d.bPlayerCar Then
                         If RE_editRace.gunsEnabled Then
-                            Dim target As Ped : target = Nothing
+                            Dim target As Ped = Nothing
                             For Each drc As DR_Vehicle In DRCarsList
                                 Try
                                     If drc.driver <> d.driver AndAlso d.driver.Health > 0 Then
@@ -274,7 +269,7 @@ Partial Public Class DeathRace
 
             End If
 
-            Dim raceNearPoint As Double : raceNearPoint = 10
+            Dim raceNearPoint As Double = 10
             For i As Int16 = raceDrivers.Count - 1 To 0 Step -1
                 Try
                     Dim n As TRace.TRacePoint
@@ -326,11 +321,11 @@ Partial Public Class DeathRace
                                 ' The next point gets a full-size blip, the one after it a blip at
                                 ' 0.65 scale.
                                 RE_editRace.trackBlip = myNative.attachBlipToCoord(raceDrivers(i).actualRacePoints(0).pos)
-                                RE_editRace.trackBlip.Icon = 0
+                                RE_editRace.trackBlip.Icon = BlipIcon.None
                             End If
                             If raceDrivers(i).actualRacePoints.Count > 1 Then
                                 RE_editRace.trackBlip2 = myNative.attachBlipToCoord(raceDrivers(i).actualRacePoints(1).pos)
-                                RE_editRace.trackBlip2.Icon = 0
+                                RE_editRace.trackBlip2.Icon = BlipIcon.None
                                 RE_editRace.trackBlip2.Scale = 0.65
                             End If
 
@@ -344,7 +339,7 @@ Partial Public Class DeathRace
                     ' A computer driver more than 65 units from its next point, on all wheels,
                     ' under speed 40 and heading within 5 of that point gets a small forward push.
                     If Not raceDrivers(i).bPlayerCar AndAlso raceDrivers(i).Car.isOnAllWheels AndAlso raceDrivers(i).Car.Position.DistanceTo(raceDrivers(i).actualRacePoints(0).pos) > 65 AndAlso raceDrivers(i).Car.Speed < 40 Then
-                        Dim heading As Double : heading = Helper.DirectionToHeading(Vector3.Normalize(raceDrivers(i).actualRacePoints(0).pos - raceDrivers(i).Car.Position))
+                        Dim heading As Double = Helper.DirectionToHeading(Vector3.Normalize(raceDrivers(i).actualRacePoints(0).pos - raceDrivers(i).Car.Position))
                         If SomeNativeCalls.headingDiff(raceDrivers(i).Car.Heading, heading) < 5 Then 'MAGIC!!!
                             raceDrivers(i).Car.ApplyForce(raceDrivers(i).Car.Direction * 0.2)
                         End If
@@ -376,7 +371,7 @@ Partial Public Class DeathRace
                             End If
                             ' With a direct route the driver aims 15 units ahead along the
                             ' straight line to the next point, not at the point itself.
-                            Dim aimPos As Vector3 : aimPos = raceDrivers(i).Car.Position + (normalDir * 15)
+                            Dim aimPos As Vector3 = raceDrivers(i).Car.Position + (normalDir * 15)
                             Native.Function.Call("TASK_CAR_MISSION_COORS_TARGET", raceDrivers(i).driver, raceDrivers(i).Car, aimPos.X, aimPos.Y, aimPos.Z, 4, raceDrivers(i).DistToNextPoint, 2, 0, 9999999)
                         End If
                     End If

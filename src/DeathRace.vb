@@ -354,7 +354,7 @@ Public Partial Class DeathRace
                     ' one. With point_1, point_2 and point_4 present, only two checkpoints load.
                     While f.ReadINI("point_" & i, "race_points") <> ""
                         aux_v = SomeNativeCalls.StringToVector3(f.ReadINI("point_" & i, "race_points"))
-                        newRace.addRacePoint(New Vector3(aux_v.X, aux_v.Y, aux_v.Z))
+                        newRace.addRacePoint(aux_v)
                         i = i + 1
                     End While
 
@@ -374,14 +374,14 @@ Public Partial Class DeathRace
                     i = 1
                     While f.ReadINI("point_" & i, "mg_points") <> ""
                         aux_v = SomeNativeCalls.StringToVector3(f.ReadINI("point_" & i, "mg_points"))
-                        newRace.miniguns.Add(New Vector3(aux_v.X, aux_v.Y, aux_v.Z))
+                        newRace.miniguns.Add(aux_v)
                         i = i + 1
                     End While
 
                     i = 1
                     While f.ReadINI("point_" & i, "rocket_points") <> ""
                         aux_v = SomeNativeCalls.StringToVector3(f.ReadINI("point_" & i, "rocket_points"))
-                        newRace.rockets.Add(New Vector3(aux_v.X, aux_v.Y, aux_v.Z))
+                        newRace.rockets.Add(aux_v)
                         i = i + 1
                     End While
 
