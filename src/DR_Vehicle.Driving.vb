@@ -285,7 +285,7 @@ Partial Public Class DeathRace
             If bPlayerCar Then
                 myNative.scarePeds(Car.Position, 50, 3)
             Else
-                myNative.scarePedsAux(Car.Position, 50, 0, driver)
+                myNative.scarePedsAux(Car.Position, 50, vehicleType.Car, driver)
             End If
             For Each c As TCarConfig.TMinigunCFG In Config.minigunsCfg
                 If c.Minigun.shoot(pos) Then

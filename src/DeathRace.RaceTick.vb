@@ -228,7 +228,7 @@ Partial Public Class DeathRace
                         End If
                     End If
 
-                    myNative.scarePedsAux(d.Car.Position, 30, 0, d.driver)
+                    myNative.scarePedsAux(d.Car.Position, 30, vehicleType.Car, d.driver)
 
                     If Not d.bPlayerCar Then
                         If RE_editRace.gunsEnabled Then
